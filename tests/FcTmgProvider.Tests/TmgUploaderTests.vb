@@ -88,8 +88,8 @@ INSERT INTO T_バイナリ VALUES (1, 'a.bin', x'010203', '2022-06-01 00:00:00')
 	End Sub
 
 	<Fact>
-	Public Sub ExportTableToZipStream_TakesAllRowsUpToTheCurrentTimeAsOneZero()
-		Dim parameter = New UploadParameter With {.AllRows = True, .PreviousUploadDateTime = #2021-01-01#, .CurrentUploadDateTime = #2020-06-01#}
+	Public Sub ExportTableToZipStream_TakesAFirstUploadUpToTheCurrentTimeAsOneZero()
+		Dim parameter = New UploadParameter With {.CurrentUploadDateTime = #2020-06-01#}
 		Dim logMessage As String = Nothing
 		Using zip = New ZipArchive(CsvExport.ExportTableToZipStream("M_利用者_個人", parameter, logMessage, CsvBoolValue.OneZero)),
 			reader = New StreamReader(zip.GetEntry("M_利用者_個人.csv").Open())
