@@ -16,9 +16,10 @@ Public Module Program
 			Dim action = request.Url.AbsolutePath.Substring(New Uri(prefix).AbsolutePath.Length)
 			Dim answer As Object = Nothing
 			Try
-				Dim body = New MemoryStream()
-				request.InputStream.CopyTo(body)
-				Dim form = HttpUtility.ParseQueryString(Encoding.UTF8.GetString(body.ToArray()))
+				Dim buffer = New MemoryStream()
+				request.InputStream.CopyTo(buffer)
+				Dim body = buffer.ToArray()
+				Dim form = HttpUtility.ParseQueryString(Encoding.UTF8.GetString(body))
 				Select Case action
 					Case "Upload/CheckCloudId"
 						answer = New With {.Success = cloudIds.Contains(form("CloudId"))}
@@ -26,19 +27,20 @@ Public Module Program
 						' ClientTime has whole seconds only: rounding up takes it as the start of its second.
 						answer = New With {.ClientFastSeconds = CInt(Math.Ceiling((Date.Parse(form("ClientTime")) - Date.Now).TotalSeconds))}
 					Case "Upload/UploadCsvZip"
-						answer = SaveUpload(request.ContentType, body.ToArray(), folder, cloudIds)
+						answer = SaveUpload(request.ContentType, body, folder, cloudIds)
 					Case Else
 						context.Response.StatusCode = 404
 				End Select
 			Catch ex As Exception
 				answer = New Dictionary(Of String, String) From {{"Exception.FullString", ex.ToString()}}
 			End Try
+			Dim json = If(answer Is Nothing, "", JsonConvert.SerializeObject(answer))
 			If answer IsNot Nothing Then
 				context.Response.ContentType = "application/json"
-				context.Response.OutputStream.Write(Encoding.UTF8.GetBytes(JsonConvert.SerializeObject(answer)))
+				context.Response.OutputStream.Write(Encoding.UTF8.GetBytes(json))
 			End If
 			context.Response.Close()
-			Console.WriteLine($"{DateTime.Now:HH:mm:ss} {request.HttpMethod} {action} {context.Response.StatusCode} {JsonConvert.SerializeObject(answer)}")
+			Console.WriteLine($"{DateTime.Now:HH:mm:ss} {request.HttpMethod} {action} {context.Response.StatusCode} {json}")
 		Loop
 	End Sub
 
