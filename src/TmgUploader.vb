@@ -316,8 +316,9 @@ Public Class TmgUploader
 		Dim headerbytes As Byte() = Encoding.UTF8.GetBytes(header)
 		reqStream.Write(headerbytes, 0, headerbytes.Length)
 		zipStream.WriteTo(reqStream)
-		' Write out the boundary
-		reqStream.Write(boundaryBytes, 0, boundaryBytes.Length)
+		' Write out the closing boundary: the boundary without its CRLF, then "--" and CRLF
+		reqStream.Write(boundaryBytes, 0, boundaryBytes.Length - 2)
+		reqStream.Write(Encoding.ASCII.GetBytes("--" + vbCrLf))
 	End Sub
 
 	Private Function GetJsonResponse(request As HttpWebRequest) As IDictionary(Of String, Object)

@@ -46,10 +46,11 @@ Public Module Program
 
 	''' <summary>
 	''' Reads the multipart body as TmgUploader.UploadCsvZip writes it: each part opens with CRLF,
-	''' "--" and the boundary, and the last is followed by one more boundary.
+	''' "--" and the boundary, and the last is followed by the closing boundary, which ends in "--".
 	''' </summary>
 	Private Function SaveUpload(contentType As String, body As Byte(), folder As String, cloudIds As List(Of String)) As Object
 		Dim boundary = vbCrLf & "--" & contentType.Split("boundary=")(1)
+		If Not Encoding.Latin1.GetString(body).EndsWith(boundary & "--" & vbCrLf) Then Throw New ArgumentException("No closing boundary")
 		Dim fields = New Dictionary(Of String, String)
 		Dim fileName As String = Nothing, file As Byte() = Nothing
 		' Latin-1 keeps every byte as one character, so the zip's bytes come back unchanged.
