@@ -50,11 +50,12 @@ Public Module Program
 	''' </summary>
 	Private Function SaveUpload(contentType As String, body As Byte(), folder As String, cloudIds As List(Of String)) As Object
 		Dim boundary = vbCrLf & "--" & contentType.Split("boundary=")(1)
-		If Not Encoding.Latin1.GetString(body).EndsWith(boundary & "--" & vbCrLf) Then Throw New ArgumentException("No closing boundary")
+		' Latin-1 keeps every byte as one character, so the zip's bytes come back unchanged.
+		Dim text = Encoding.Latin1.GetString(body)
+		If Not text.EndsWith(boundary & "--" & vbCrLf) Then Throw New ArgumentException("No closing boundary")
 		Dim fields = New Dictionary(Of String, String)
 		Dim fileName As String = Nothing, file As Byte() = Nothing
-		' Latin-1 keeps every byte as one character, so the zip's bytes come back unchanged.
-		For Each part In Encoding.Latin1.GetString(body).Split(boundary)
+		For Each part In text.Split(boundary)
 			Dim headerEnd = part.IndexOf(vbCrLf & vbCrLf)
 			If headerEnd < 0 Then Continue For
 			Dim header = Encoding.UTF8.GetString(Encoding.Latin1.GetBytes(part.Substring(0, headerEnd)))
