@@ -341,11 +341,6 @@ Public Class TmgUploader
 		Return True
 	End Function
 
-	Private Shared Function InlineAssignHelper(Of T)(ByRef target As T, value As T) As T
-		target = value
-		Return value
-	End Function
-
 	Private Shared Function TruncateMilliseconds(d As Date) As DateTime
 		' This drops the sub-second ticks and keeps Kind. One second is 10,000,000 ticks.
 		Dim value As New DateTime(d.Ticks - (d.Ticks Mod TimeSpan.TicksPerSecond), d.Kind)
