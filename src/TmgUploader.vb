@@ -288,7 +288,7 @@ Public Class TmgUploader
 		request.ContentType = contentType
 		request.Headers.Add(HttpRequestHeader.Pragma.ToString(), "no-cache")
 		' A server that never answers blocks the calling thread indefinitely.
-		request.Timeout = -1 ' infinit
+		request.Timeout = Threading.Timeout.Infinite
 		request.KeepAlive = True
 		Return request
 	End Function
