@@ -230,7 +230,7 @@ Public Class TmgUploader
 		LogWriter.WriteInfo(tableName, Nothing)
 		' A boundary made from hex ticks is unlikely to appear inside the parameters or the zip
 		' bytes.
-		Dim boundary As String = "----------------------------" + (DateTime.Now.Ticks.ToString("x"))
+		Dim boundary As String = "----------------------------" + DateTime.Now.Ticks.ToString("x")
 		' Every boundary starts with CRLF, and that CRLF also ends the previous part's value or
 		' zip bytes.
 		Dim boundaryBytes As Byte() = Encoding.ASCII.GetBytes(vbCrLf + "--" + boundary + vbCrLf)
@@ -280,7 +280,7 @@ Public Class TmgUploader
 	End Function
 
 	Private Shared Function CreatePostRequest(action As String, contentType As String) As HttpWebRequest
-		Dim url As String = $"{My.Settings.FcTmgServerUrl}{"Upload"}/{action}"
+		Dim url As String = $"{My.Settings.FcTmgServerUrl}Upload/{action}"
 		Console.WriteLine(url)
 		Dim request As HttpWebRequest = DirectCast(WebRequest.Create(url), HttpWebRequest)
 		' Set up the request properties
@@ -343,8 +343,7 @@ Public Class TmgUploader
 
 	Private Shared Function TruncateMilliseconds(d As Date) As DateTime
 		' This drops the sub-second ticks and keeps Kind. One second is 10,000,000 ticks.
-		Dim value As New DateTime(d.Ticks - (d.Ticks Mod TimeSpan.TicksPerSecond), d.Kind)
-		Return value
+		Return New DateTime(d.Ticks - (d.Ticks Mod TimeSpan.TicksPerSecond), d.Kind)
 	End Function
 #End Region
 End Class
